@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Security.AccessControl;
 using System.Security.Principal;
@@ -89,6 +90,13 @@ public static class SecureFileAccess
 
         try
         {
+            // Outside Windows there are no ACLs here: the Unix mode limits the file to its owner.
+            if (!OperatingSystem.IsWindows())
+            {
+                File.SetUnixFileMode(filePath, UnixFileMode.UserRead | UnixFileMode.UserWrite);
+                return true;
+            }
+
             var currentUser = WindowsIdentity.GetCurrent().User;
 
             if (currentUser is null)

@@ -39,7 +39,7 @@ public sealed class Worker : BackgroundService
         // unprotected directory.
         SecureFileAccess.HardenSharedDirectory(Path.GetDirectoryName(FeedPath)!);
         ServiceHealthStore.Report(
-            ServiceMessageLevel.Info,
+            ServiceMessageLevel.Information,
             "SERVICE_STARTED",
             "The Windows service started.");
         _logger.LogInformation("Order polling service started.");
