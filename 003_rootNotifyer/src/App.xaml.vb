@@ -150,7 +150,7 @@ Public Class Application
         ' ExceptionObject need not be an Exception, so it is wrapped in one for logging.
         Dim fatalException = TryCast(e.ExceptionObject, Exception)
         AppDebugLogger.Error("Fatal application error.", If(fatalException, New Exception(Convert.ToString(e.ExceptionObject))))
-        RootWindowsService.Configuration.ServiceHealthStore.Report(RootWindowsService.Configuration.ServiceMessageLevel.Fatal,
+        RootWindowsService.Configuration.ServiceHealthStore.Report(RootWindowsService.Configuration.ServiceMessageLevel.Critical,
                                                                    "NOTIFIER_FATAL_ERROR",
                                                                    "root Notifier stopped because of an unexpected error.",
                                                                    Convert.ToString(e.ExceptionObject),

@@ -80,13 +80,13 @@ Partial Public Class UpdateWindow
         End Select
     End Function
 
-    Private Sub LaterButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub LaterButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         ' Setting DialogResult closes the dialog. Escape also reaches this button because IsCancel
         ' is set on it.
         DialogResult = False
     End Sub
 
-    Private Sub InstallButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub InstallButton_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         ' True tells the caller to install. Enter also reaches this button because IsDefault is
         ' set on it.
         DialogResult = True
