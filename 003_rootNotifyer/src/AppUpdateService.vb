@@ -15,8 +15,6 @@ Public NotInheritable Class AppUpdateInfo
 End Class
 
 Public NotInheritable Class AppUpdateService
-    ' Public manifest with the installer URL and its SHA-256 checksum.
-    Private Const ManifestUrl As String = "https://updates.example/root-notifier/update.json"
     ''' <summary>
     ''' One shared client serves all calls. The 12-second timeout also covers the whole installer
     ''' download.
@@ -35,7 +33,7 @@ Public NotInheritable Class AppUpdateService
 
     Public Shared Async Function CheckAsync() As Task(Of AppUpdateInfo)
         ' Network and JSON parse errors are not caught here; they reach the caller.
-        Dim json = Await Client.GetStringAsync(ManifestUrl)
+        Dim json = Await Client.GetStringAsync(NotifierPreferences.Load().UpdateManifestUrl)
         Using document = JsonDocument.Parse(json)
             Dim root = document.RootElement
             Dim versionText = ReadText(root, "version")

@@ -14,6 +14,8 @@ Public Class NotifierPreferences
     Public Property StoredProcedure As String = "get_data"
     Public Property PrinterName As String = ""
     Public Property Language As String = "Makedonski"
+    ' Public manifest with the installer URL and its SHA-256 checksum.
+    Public Property UpdateManifestUrl As String = "https://updates.example/root-notifier/update.json"
 
     Public Shared Function Load() As NotifierPreferences
         ' A missing, unreadable or malformed file silently yields defaults.
