@@ -4,8 +4,29 @@ Public NotInheritable Class WpfTextLocalizer
 	Private Sub New()
 	End Sub
 	''' <summary>
-	''' Empty body: nothing under root is changed, whatever the language.
+	''' Walks the logical tree from root and passes through BriroRioTextTranslation every window
+	''' title, TextBlock text and string Content of buttons and other content controls; user input
+	''' (TextBox, PasswordBox) is left alone. Only texts that change are set, so bindings stay.
 	''' </summary>
 	Public Shared Sub Apply(ByVal root As DependencyObject, ByVal language As LanguageX)
+		Dim window = TryCast(root, Window)
+		If window IsNot Nothing AndAlso BriroRioTextTranslation.Translate(window.Title, language) <> window.Title Then
+			window.Title = BriroRioTextTranslation.Translate(window.Title, language)
+		End If
+
+		Dim textBlock = TryCast(root, Controls.TextBlock)
+		If textBlock IsNot Nothing AndAlso BriroRioTextTranslation.Translate(textBlock.Text, language) <> textBlock.Text Then
+			textBlock.Text = BriroRioTextTranslation.Translate(textBlock.Text, language)
+		End If
+
+		Dim contentControl = TryCast(root, Controls.ContentControl)
+		Dim content = TryCast(contentControl?.Content, String)
+		If content IsNot Nothing AndAlso BriroRioTextTranslation.Translate(content, language) <> content Then
+			contentControl.Content = BriroRioTextTranslation.Translate(content, language)
+		End If
+
+		For Each child In LogicalTreeHelper.GetChildren(root).OfType(Of DependencyObject)().ToList()
+			Apply(child, language)
+		Next
 	End Sub
 End Class

@@ -95,3 +95,16 @@ Public Class UpdateAndTextTests
         Assert.Equal("Pizza Place", TextEncodingRepair.Normalize("Pizza Place"))
     End Sub
 End Class
+
+Public Class TranslationTests
+    <Fact>
+    Public Sub TranslateGivesEachLanguageOfAKnownTextAndLeavesOtherTextAlone()
+        Dim albanian = TranslateX.BriroRioTextTranslation.Translate("Прифати", TranslateX.LanguageX.Albanian)
+        Dim english = TranslateX.BriroRioTextTranslation.Translate("Прифати", TranslateX.LanguageX.English)
+
+        Assert.Equal(("Prano", "Accept"), (albanian, english))
+        Assert.Equal("Прифати", TranslateX.BriroRioTextTranslation.Translate(english, TranslateX.LanguageX.Makedonski))
+        Assert.Equal("Accept", TranslateX.BriroRioTextTranslation.Translate(albanian, TranslateX.LanguageX.English))
+        Assert.Equal("#42 · 650", TranslateX.BriroRioTextTranslation.Translate("#42 · 650", TranslateX.LanguageX.English))
+    End Sub
+End Class
