@@ -6,6 +6,20 @@ Public Class BriroRioServiceTests
         Return New OrderNotification() With {.Id = orderId.ToString(), .Username = user.Username, .Status = status}
     End Function
 
+    ''' <summary>
+    ''' An owner of one company with an order in each status, saved as the only active user.
+    ''' </summary>
+    Private Shared Async Function OwnerWithOrdersAsync(ParamArray statuses As String()) As Task(Of (Login As ServiceUserLogin, OrderIds As List(Of Integer)))
+        Dim owner = Await UserAsync("Ана", "")
+        Dim companyId = Await CompanyAsync(owner.Id, "Пица")
+        Dim orderIds As New List(Of Integer)()
+        For Each status In statuses
+            orderIds.Add(Await InsertAsync("brirorio_orders", New With {.company_id = companyId, .status = status}))
+        Next
+        UseStandIn(owner.Login)
+        Return (owner.Login, orderIds)
+    End Function
+
     <Fact>
     Public Async Function LoginOfAnOwnerGivesItsCompanyAndDisplayName() As Task
         Dim owner = Await UserAsync("Ана", "Петрова")
@@ -33,10 +47,8 @@ Public Class BriroRioServiceTests
 
     <Fact>
     Public Async Function AcceptMovesANewOrderToPreparing() As Task
-        Dim owner = Await UserAsync("Ана", "")
-        Dim companyId = Await CompanyAsync(owner.Id, "Пица")
-        Dim orderId = Await InsertAsync("brirorio_orders", New With {.company_id = companyId, .status = "new"})
-        UseStandIn(owner.Login)
+        Dim owner = Await OwnerWithOrdersAsync("new")
+        Dim orderId = owner.OrderIds(0)
 
         Dim result = Await BrirorioOrderActionService.AcceptAsync(OrderOf(orderId, owner.Login, "new"))
 
@@ -47,10 +59,8 @@ Public Class BriroRioServiceTests
 
     <Fact>
     Public Async Function RejectNeedsAReasonAndStoresIt() As Task
-        Dim owner = Await UserAsync("Ана", "")
-        Dim companyId = Await CompanyAsync(owner.Id, "Пица")
-        Dim orderId = Await InsertAsync("brirorio_orders", New With {.company_id = companyId, .status = "new"})
-        UseStandIn(owner.Login)
+        Dim owner = Await OwnerWithOrdersAsync("new")
+        Dim orderId = owner.OrderIds(0)
 
         Assert.False((Await BrirorioOrderActionService.RejectAsync(OrderOf(orderId, owner.Login, "new"), "  ")).IsSuccess)
         Assert.Equal("new", Await OrderColumnAsync(orderId, "status"))
@@ -63,11 +73,9 @@ Public Class BriroRioServiceTests
 
     <Fact>
     Public Async Function StatusStepsFollowTheRulesAndARepeatIsAlreadyDone() As Task
-        Dim owner = Await UserAsync("Ана", "")
-        Dim companyId = Await CompanyAsync(owner.Id, "Пица")
-        Dim fresh = Await InsertAsync("brirorio_orders", New With {.company_id = companyId, .status = "new"})
-        Dim preparing = Await InsertAsync("brirorio_orders", New With {.company_id = companyId, .status = "preparing"})
-        UseStandIn(owner.Login)
+        Dim owner = Await OwnerWithOrdersAsync("new", "preparing")
+        Dim fresh = owner.OrderIds(0)
+        Dim preparing = owner.OrderIds(1)
 
         Dim skipped = Await BrirorioOrderActionService.ChangeStatusAsync(OrderOf(fresh, owner.Login, "new"), "delivered")
         Dim repeated = Await BrirorioOrderActionService.ChangeStatusAsync(OrderOf(preparing, owner.Login, "preparing"), "preparing")
