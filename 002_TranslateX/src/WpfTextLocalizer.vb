@@ -10,19 +10,22 @@ Public NotInheritable Class WpfTextLocalizer
 	''' </summary>
 	Public Shared Sub Apply(ByVal root As DependencyObject, ByVal language As LanguageX)
 		Dim window = TryCast(root, Window)
-		If window IsNot Nothing AndAlso BriroRioTextTranslation.Translate(window.Title, language) <> window.Title Then
-			window.Title = BriroRioTextTranslation.Translate(window.Title, language)
+		If window IsNot Nothing Then
+			Dim title = BriroRioTextTranslation.Translate(window.Title, language)
+			If title <> window.Title Then window.Title = title
 		End If
 
 		Dim textBlock = TryCast(root, Controls.TextBlock)
-		If textBlock IsNot Nothing AndAlso BriroRioTextTranslation.Translate(textBlock.Text, language) <> textBlock.Text Then
-			textBlock.Text = BriroRioTextTranslation.Translate(textBlock.Text, language)
+		If textBlock IsNot Nothing Then
+			Dim text = BriroRioTextTranslation.Translate(textBlock.Text, language)
+			If text <> textBlock.Text Then textBlock.Text = text
 		End If
 
 		Dim contentControl = TryCast(root, Controls.ContentControl)
 		Dim content = TryCast(contentControl?.Content, String)
-		If content IsNot Nothing AndAlso BriroRioTextTranslation.Translate(content, language) <> content Then
-			contentControl.Content = BriroRioTextTranslation.Translate(content, language)
+		If content IsNot Nothing Then
+			Dim translated = BriroRioTextTranslation.Translate(content, language)
+			If translated <> content Then contentControl.Content = translated
 		End If
 
 		For Each child In LogicalTreeHelper.GetChildren(root).OfType(Of DependencyObject)().ToList()

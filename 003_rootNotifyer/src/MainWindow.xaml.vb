@@ -152,8 +152,9 @@ Partial Public Class MainWindow
         AddressTextBlock.Text = order?.Address
         PhoneTextBlock.Text = order?.Phone
         CreatedAtTextBlock.Text = order?.CreatedAt
-        NextStatusButton.IsEnabled = NextStatus(order) <> ""
-        RejectButton.IsEnabled = NextStatus(order) <> ""
+        Dim canStep = NextStatus(order) <> ""
+        NextStatusButton.IsEnabled = canStep
+        RejectButton.IsEnabled = canStep
         PrintButton.IsEnabled = order IsNot Nothing
     End Sub
 
@@ -171,9 +172,10 @@ Partial Public Class MainWindow
 
     Private Async Sub NextStatusButton_Click(sender As Object, e As RoutedEventArgs)
         Dim order = TryCast(OrdersListBox.SelectedItem, OrderNotification)
-        If NextStatus(order) = "" Then Return
+        Dim targetStatus = NextStatus(order)
+        If targetStatus = "" Then Return
         NextStatusButton.IsEnabled = False
-        Dim result = Await BrirorioOrderActionService.ChangeStatusAsync(order, NextStatus(order))
+        Dim result = Await BrirorioOrderActionService.ChangeStatusAsync(order, targetStatus)
         ShowActionResult(order, result)
     End Sub
 
@@ -230,11 +232,10 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub LanguageSelector_LanguageChanged(sender As Object, e As LanguageChangedEventArgs) Handles LanguageSelector.LanguageChanged
-        _preferences.Language = e.Language.ToString()
         Try
             ' Reloaded so that a printer chosen meanwhile is not overwritten.
             Dim stored = NotifierPreferences.Load()
-            stored.Language = _preferences.Language
+            stored.Language = e.Language.ToString()
             NotifierPreferences.Save(stored)
         Catch ex As Exception
             AppDebugLogger.Error("The language could not be saved.", ex)
