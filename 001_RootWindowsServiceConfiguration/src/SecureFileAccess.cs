@@ -15,8 +15,8 @@ namespace RootWindowsService.Configuration;
 public static class SecureFileAccess
 {
     /// <summary>
-    /// LocalSystem, Administrators and Users are resolved once; the null domain means local
-    /// well-known SIDs.
+    /// LocalSystem, Administrators, Users and Creator Owner are resolved once; the null domain
+    /// means local well-known SIDs.
     /// </summary>
     private static readonly SecurityIdentifier SystemSid =
         new(WellKnownSidType.LocalSystemSid, null);
@@ -26,6 +26,9 @@ public static class SecureFileAccess
 
     private static readonly SecurityIdentifier UsersSid =
         new(WellKnownSidType.BuiltinUsersSid, null);
+
+    private static readonly SecurityIdentifier CreatorOwnerSid =
+        new(WellKnownSidType.CreatorOwnerSid, null);
 
     /// <summary>
     /// Creates the directory and replaces its ACL with an explicit, non-inherited one; ACL failures
@@ -62,11 +65,24 @@ public static class SecureFileAccess
                 FileSystemRights.ReadAttributes |
                 FileSystemRights.ReadPermissions |
                 FileSystemRights.Synchronize;
-            // These rules inherit to new children, so users get the same limited rights on files
-            // created inside.
-            security.AddAccessRule(DirectoryRule(
+            // The create rights stay on folders: on a file the same bits mean write and append
+            // data. Files created inside give users read and execute only, and their creator
+            // keeps the right to modify them.
+            security.AddAccessRule(new FileSystemAccessRule(
                 UsersSid,
                 userDirectoryRights,
+                InheritanceFlags.ContainerInherit,
+                PropagationFlags.None,
+                AccessControlType.Allow));
+            security.AddAccessRule(DirectoryRule(
+                UsersSid,
+                FileSystemRights.ReadAndExecute,
+                AccessControlType.Allow));
+            security.AddAccessRule(new FileSystemAccessRule(
+                CreatorOwnerSid,
+                FileSystemRights.Modify,
+                InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit,
+                PropagationFlags.InheritOnly,
                 AccessControlType.Allow));
 
             new DirectoryInfo(directoryPath).SetAccessControl(security);

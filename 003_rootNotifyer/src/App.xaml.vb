@@ -31,7 +31,7 @@ Public Class Application
         End If
 
         ' This check by process name runs even when the mutex was created here, and catches
-        ' another live process with the same name.
+        ' another live process with the same name in this Windows session.
         Dim existingProcess = FindExistingNotifierProcess()
         If existingProcess IsNot Nothing Then
             ActivateExistingInstance(existingProcess)
@@ -62,14 +62,15 @@ Public Class Application
     End Sub
 
     ''' <summary>
-    ''' Returns the first other live process with this name and leaves it for the caller to dispose;
-    ''' every other candidate is disposed. Candidates whose properties throw when read are skipped.
+    ''' Returns the first other live process with this name in this Windows session and leaves it
+    ''' for the caller to dispose; every other candidate is disposed. Candidates whose properties
+    ''' throw when read are skipped.
     ''' </summary>
     Private Shared Function FindExistingNotifierProcess() As Process
         Using current = Process.GetCurrentProcess()
             For Each candidate In Process.GetProcessesByName(current.ProcessName)
                 Try
-                    If candidate.Id <> current.Id AndAlso Not candidate.HasExited Then Return candidate
+                    If candidate.Id <> current.Id AndAlso candidate.SessionId = current.SessionId AndAlso Not candidate.HasExited Then Return candidate
                 Catch
                 End Try
                 candidate.Dispose()

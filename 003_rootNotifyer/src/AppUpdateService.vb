@@ -16,10 +16,11 @@ End Class
 
 Public NotInheritable Class AppUpdateService
     ''' <summary>
-    ''' One shared client serves all calls. The 12-second timeout also covers the whole installer
-    ''' download.
+    ''' One shared client serves the manifest checks with a 12-second timeout. The installer of tens
+    ''' of megabytes has its own client, whose timeout leaves room for a slow connection.
     ''' </summary>
     Private Shared ReadOnly Client As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(12)}
+    Private Shared ReadOnly DownloadClient As New HttpClient() With {.Timeout = TimeSpan.FromMinutes(30)}
 
     Private Sub New()
     End Sub
@@ -70,7 +71,7 @@ Public NotInheritable Class AppUpdateService
         ' The version is part of the file name, so a rerun for the same version overwrites the
         ' earlier file.
         Dim installerPath = Path.Combine(Path.GetTempPath(), "root-Notifier-Setup-" & update.Version.ToString() & ".exe")
-        Dim installerBytes = Await Client.GetByteArrayAsync(update.DownloadUrl)
+        Dim installerBytes = Await DownloadClient.GetByteArrayAsync(update.DownloadUrl)
         Await File.WriteAllBytesAsync(installerPath, installerBytes)
 
         ' The hash covers the same bytes that were written to disk. Case is ignored when it is

@@ -51,8 +51,9 @@ Public NotInheritable Class BrirorioLoginService
             Return ""
         End If
 
-        ' Only the rows returned from companies are searched, which is at most 300 ordered by id
-        ' DESC. At most two distinct names are kept, so matches "A", "a", "B" and "C" give "A, B".
+        ' Only the rows returned from companies are searched: the user's linked companies, at
+        ' most 300, ordered by id DESC. At most two distinct names are kept, so matches "A", "a",
+        ' "B" and "C" give "A, B".
         Dim names = companies.
             Where(Function(company) guidSet.Contains(ReadText(company, "guid", "Guid"))).
             Select(Function(company) CompanyDisplayName(company)).
@@ -193,13 +194,14 @@ Public NotInheritable Class BrirorioLoginService
                     Dim userDisplayName = ResolveUserDisplayName(userElement, username.Trim())
                     AppDebugLogger.Write(String.Format("ValidateAsync resolved userDisplay='{0}' username='{1}'", userDisplayName, username), "INFO")
 
+                    Dim ownedLinks = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1"
                     Using companyDoc As JsonDocument = Await CallAsync(connection, New With {
                         .Username = username.Trim(),
                         .Password = password,
                         .Operation_Type = 2,
                         .Tables_To_Read = New Object() {
-                            New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1", .Order = "id DESC", .Limit = "100"},
-                            New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = "id > 0", .Order = "id DESC", .Limit = "300"}
+                            New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = ownedLinks, .Order = "id DESC", .Limit = "100"},
+                            New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = $"guid IN (SELECT company_id FROM `01_x`.user_connection WHERE {ownedLinks})", .Order = "id DESC", .Limit = "300"}
                         }
                     })
                         ' Table 0 holds the approved owner links requested first, and table 1

@@ -160,7 +160,8 @@ Public NotInheritable Class BrirorioOrderActionService
         Await lockGate.WaitAsync()
         Try
             ' ConvertZeroDateTime returns zero MySQL dates as DateTime.MinValue instead of
-            ' throwing; ConnectionTimeout is in seconds.
+            ' throwing; ConnectionTimeout is in seconds. Without pooling, closing the connection
+            ' ends the session, which frees GET_LOCK on every early return as well.
             Dim builder As New MySqlConnectionStringBuilder With {
                 .Server = mysqlSettings.Server,
                 .Port = mysqlSettings.Port,
@@ -169,7 +170,8 @@ Public NotInheritable Class BrirorioOrderActionService
                 .Password = mysqlSettings.Password,
                 .CharacterSet = "utf8mb4",
                 .ConvertZeroDateTime = True,
-                .ConnectionTimeout = 15UI
+                .ConnectionTimeout = 15UI,
+                .Pooling = False
             }
 
             Using connection As New MySqlConnection(builder.ConnectionString)
@@ -201,14 +203,15 @@ Public NotInheritable Class BrirorioOrderActionService
                 Dim ownedCompanyGuids As HashSet(Of String)
                 Dim companyId As Integer
                 Dim currentStatus As String
+                Dim ownedLinks = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1"
                 Using verificationDocument = Await CallAsync(connection,
                                                              New With {
                                                                  .Username = login.Username,
                                                                  .Password = login.Password,
                                                                  .Operation_Type = 2,
                                                                  .Tables_To_Read = New Object() {
-                                                                     New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1", .Order = "id DESC", .Limit = "100"},
-                                                                     New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = "id > 0", .Order = "id DESC", .Limit = "300"},
+                                                                     New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = ownedLinks, .Order = "id DESC", .Limit = "100"},
+                                                                     New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = $"guid IN (SELECT company_id FROM `01_x`.user_connection WHERE {ownedLinks})", .Order = "id DESC", .Limit = "300"},
                                                                      New With {.Database_Name = "01_x", .Table_Name = "brirorio_orders", .Filter = $"id = {orderId}", .Order = "id DESC", .Limit = "1"}
                                                                  }
                                                              })
@@ -231,8 +234,7 @@ Public NotInheritable Class BrirorioOrderActionService
                                                       .Where(Function(value) Not String.IsNullOrWhiteSpace(value)) _
                                                       .ToHashSet(StringComparer.OrdinalIgnoreCase)
                     ' Ownership needs a company row whose numeric id equals the order's company_id
-                    ' and whose guid is in the set above; only the 300 companies with the highest
-                    ' id are read.
+                    ' and whose guid is in the set above; only the user's linked companies are read.
                     If Not companyRows.Any(Function(company) IsOwnedCompany(company, companyId, ownedCompanyGuids)) Then
                         Return OrderActionResult.Failed("Корисникот нема owner-пристап до ресторанот на оваа нарачка.")
                     End If

@@ -51,7 +51,8 @@ Private Shared Function ReadDecimal(element As JsonElement, ParamArray names As 
         Dim value As JsonElement
         If element.ValueKind = JsonValueKind.Object AndAlso element.TryGetProperty(n, value) Then
             Dim text = value.ToString() : Dim parsed As Decimal = 0
-            If Decimal.TryParse(text, parsed) Then Return Decimal.Parse(value.ToString())
+            ' The server writes decimals with a dot, whatever the culture of this machine.
+            If Decimal.TryParse(text, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, parsed) Then Return parsed
         End If
     Next
     Return 0D
@@ -71,17 +72,19 @@ Public Shared Async Function GetBalanceAsync(user As ServiceUserLogin) As Task(O
             If Not userResult.RootElement.TryGetProperty("success", success) OrElse success.ValueKind <> JsonValueKind.True Then Return Nothing
             Dim layerUserId = ReadInteger(ReadObject(userResult.RootElement, "user"), "id", "ID")
             If layerUserId <= 0 Then Return Nothing
-            ' Only the integer user id is formatted into the filter.
+            ' Only the integer user id is formatted into the filters. Companies and point accounts
+            ' are narrowed to the user's approved links, so the limits cannot cut them off.
+            Dim ownedLinks = String.Format("user_id = {0} AND role = 1 AND user_ok = 1 AND company_ok = 1", layerUserId)
+            Dim ownedGuids = "guid IN (SELECT company_id FROM `01_x`.user_connection WHERE " & ownedLinks & ")"
             Using data = Await CallAsync(connection, New With {.Username = user.Username.Trim(), .Password = user.Password, .Operation_Type = 2, .Tables_To_Read = New Object() {
-                New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = String.Format("user_id = {0} AND role = 1 AND user_ok = 1 AND company_ok = 1", layerUserId), .Order = "id DESC", .Limit = "100"},
-                New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = "id > 0", .Order = "id DESC", .Limit = "500"},
-                New With {.Database_Name = "01_x", .Table_Name = "company_point_accounts", .Filter = "company_id > 0", .Order = "company_id DESC", .Limit = "1000"}
+                New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = ownedLinks, .Order = "id DESC", .Limit = "100"},
+                New With {.Database_Name = "01_x", .Table_Name = "companies", .Filter = ownedGuids, .Order = "id DESC", .Limit = "500"},
+                New With {.Database_Name = "01_x", .Table_Name = "company_point_accounts", .Filter = "company_id IN (SELECT id FROM `01_x`.companies WHERE " & ownedGuids & ")", .Order = "company_id DESC", .Limit = "1000"}
             }})
                 ' user_connection.company_id holds a company guid, matched case-insensitively
                 ' against companies.guid.
                 Dim companyGuids = TableRows(data.RootElement, 0).Select(Function(row) ReadText(row, "company_id", "Company_ID")).Where(Function(value) Not String.IsNullOrWhiteSpace(value)).ToHashSet(StringComparer.OrdinalIgnoreCase)
-                ' No managed companies gives Nothing; managed companies absent from the 500 loaded
-                ' rows give 0.
+                ' No managed companies gives Nothing; managed links without a company row give 0.
                 If companyGuids.Count = 0 Then Return Nothing
                 Dim companyIds = TableRows(data.RootElement, 1).Where(Function(row) companyGuids.Contains(ReadText(row, "guid", "Guid"))).Select(Function(row) ReadInteger(row, "id", "ID")).Where(Function(id) id > 0).ToHashSet()
                 If companyIds.Count = 0 Then Return 0D

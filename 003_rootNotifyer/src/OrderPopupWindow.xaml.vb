@@ -117,17 +117,20 @@ Partial Public Class OrderPopupWindow
             Return
         End If
 
-        ' Disable the button while the request runs so a second click cannot send another accept.
+        ' Disable both buttons while the request runs so a second click cannot send another
+        ' accept and a reject cannot run at the same time.
         PrimaryActionButton.IsEnabled = False
+        RejectActionButton.IsEnabled = False
         PrimaryActionButton.Content = "Се прифаќа..."
 
         Dim result = Await BrirorioOrderActionService.AcceptAsync(_order)
-        ' On failure the order keeps its status, and the button is enabled again for a retry.
+        ' On failure the order keeps its status, and the buttons are enabled again for a retry.
         If Not result.IsSuccess Then
             StatusTextBlock.Text = result.Message
             StatusTextBlock.Foreground = Brushes.OrangeRed
             PrimaryActionButton.Content = "Обиди се повторно"
             PrimaryActionButton.IsEnabled = True
+            RejectActionButton.IsEnabled = True
             Return
         End If
 

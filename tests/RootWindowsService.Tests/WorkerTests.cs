@@ -73,10 +73,17 @@ public sealed class WorkerTests
     }
 
     [Fact]
-    public async Task FeedHoldsOnlyOwnedCompaniesNewestFirst()
+    public async Task FeedHoldsOnlyOwnedCompaniesNewestFirstHoweverOldTheCompany()
     {
         var (owner, ownerId) = await BriroRioData.UserAsync("Ана", "");
         var (_, strangerId) = await BriroRioData.UserAsync("Марко", "");
+        var first = await BriroRioData.CompanyAsync(ownerId, "Прва");
+        var earliest = await BriroRioData.InsertAsync("brirorio_orders", new { company_id = first, status = "new" });
+        for (var index = 0; index < 300; index++)
+        {
+            await BriroRioData.InsertAsync("companies", new { guid = Guid.NewGuid().ToString(), short_name = "Друга" });
+        }
+
         var owned = await BriroRioData.CompanyAsync(ownerId, "Своја");
         var unapproved = await BriroRioData.CompanyAsync(ownerId, "Неодобрена", approved: false);
         var foreign = await BriroRioData.CompanyAsync(strangerId, "Туѓа");
@@ -87,7 +94,7 @@ public sealed class WorkerTests
 
         var (feed, _) = await RunPassAsync(owner);
 
-        Assert.Equal([newer.ToString(), older.ToString()], feed.GetProperty("Orders").EnumerateArray().Select(order => Text(order, "Id")));
+        Assert.Equal([newer.ToString(), older.ToString(), earliest.ToString()], feed.GetProperty("Orders").EnumerateArray().Select(order => Text(order, "Id")));
     }
 
     [Fact]

@@ -120,6 +120,30 @@ Public Class BriroRioServiceTests
         UseStandIn()
 
         Assert.Equal(120.5D, (Await CompanyPointsBalanceService.GetBalanceAsync(owner.Login)).Value)
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Try
+            ' Macedonian writes decimals with a comma; the server's "100.50" still means 100.5.
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("mk-MK")
+            Assert.Equal(120.5D, (Await CompanyPointsBalanceService.GetBalanceAsync(owner.Login)).Value)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
         Assert.Null(Await CompanyPointsBalanceService.GetBalanceAsync(New ServiceUserLogin() With {.Username = owner.Login.Username, .Password = "wrong"}))
+    End Function
+
+    <Fact>
+    Public Async Function CompanyBehindAThousandNewerOnesStillCountsForLoginPointsAndActions() As Task
+        Dim owner = Await OwnerWithOrdersAsync("new")
+        Dim companyId = CInt(Await OrderColumnAsync(owner.OrderIds(0), "company_id"))
+        Await InsertAsync("company_point_accounts", New With {.company_id = companyId, .balance = 30D})
+        For index = 1 To 1000
+            Dim other = Await InsertAsync("companies", New With {.guid = Guid.NewGuid().ToString(), .short_name = "Друга"})
+            Await InsertAsync("company_point_accounts", New With {.company_id = other, .balance = 1D})
+        Next
+
+        Assert.Equal("Пица", (Await BrirorioLoginService.ValidateAsync(owner.Login.Username, "pw")).CompanyName)
+        Assert.Equal(30D, (Await CompanyPointsBalanceService.GetBalanceAsync(owner.Login)).Value)
+        Dim result = Await BrirorioOrderActionService.AcceptAsync(OrderOf(owner.OrderIds(0), owner.Login, "new"))
+        Assert.True(result.IsSuccess, result.Message)
     End Function
 End Class

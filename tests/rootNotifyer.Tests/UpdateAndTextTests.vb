@@ -17,6 +17,8 @@ Public Class UpdateAndTextTests
         Public ReadOnly BaseUrl As String
         Public Property Manifest As String = ""
         Public Property Installer As Byte() = {}
+        ' The installer's second half is sent this long after its first.
+        Public Property InstallerPause As TimeSpan = TimeSpan.Zero
 
         Public Sub New()
             Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -38,7 +40,9 @@ Public Class UpdateAndTextTests
                     Return
                 End Try
                 Dim body = If(context.Request.Url.AbsolutePath.EndsWith(".json"), Encoding.UTF8.GetBytes(Manifest), Installer)
-                Await context.Response.OutputStream.WriteAsync(body)
+                Await context.Response.OutputStream.WriteAsync(body, 0, body.Length \ 2)
+                If body Is Installer Then Await Task.Delay(InstallerPause)
+                Await context.Response.OutputStream.WriteAsync(body, body.Length \ 2, body.Length - body.Length \ 2)
                 context.Response.Close()
             End While
         End Function
@@ -74,9 +78,11 @@ Public Class UpdateAndTextTests
     End Function
 
     <Fact>
-    Public Async Function DownloadWithAWrongChecksumThrowsAndDeletesTheFile() As Task
+    Public Async Function SlowDownloadWithAWrongChecksumThrowsAndDeletesTheFile() As Task
         Using server As New UpdateServer()
             server.Installer = Encoding.UTF8.GetBytes("not the installer")
+            ' A slow connection: the download takes longer than a manifest check may.
+            server.InstallerPause = TimeSpan.FromSeconds(13)
             Dim update As New AppUpdateInfo() With {.Version = New Version(99, 2, 0), .DownloadUrl = server.BaseUrl & "setup.exe", .Sha256 = New String("0"c, 64)}
 
             Await Assert.ThrowsAsync(Of InvalidDataException)(Function() AppUpdateService.DownloadAndInstallAsync(update))

@@ -178,6 +178,9 @@ public sealed class Worker : BackgroundService
         // ReadObject returns an undefined element when "user" is absent. Int then yields 0, which
         // is rejected here.
         if (userId <= 0) throw new InvalidOperationException($"No user id returned for {user.Username}.");
+        // Companies are narrowed to the user's approved links, so the limit cannot cut off an
+        // older owned company.
+        var ownedLinks = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1";
         using var ownership = await CallAsync(connection, new
         {
             username = user.Username,
@@ -185,8 +188,8 @@ public sealed class Worker : BackgroundService
             tip_baze = 2,
             _get_data = new object[]
             {
-                new { _deo_baze = "01_x", _tabela = "user_connection", _filters = $"user_id = {userId} AND role = 1 AND user_ok = 1 AND company_ok = 1", _order = "id DESC", _limit = "100" },
-                new { _deo_baze = "01_x", _tabela = "companies", _filters = "id > 0", _order = "id DESC", _limit = "300" }
+                new { _deo_baze = "01_x", _tabela = "user_connection", _filters = ownedLinks, _order = "id DESC", _limit = "100" },
+                new { _deo_baze = "01_x", _tabela = "companies", _filters = $"guid IN (SELECT company_id FROM `01_x`.user_connection WHERE {ownedLinks})", _order = "id DESC", _limit = "300" }
             }
         }, cancellationToken);
         var connectionRows = TableRows(ownership.RootElement, 0);
@@ -375,7 +378,7 @@ public sealed class Worker : BackgroundService
         await command.ExecuteNonQueryAsync(cancellationToken);
         // A null output parameter parses as an empty object, so TableRows returns an empty array
         // instead of failing.
-        return JsonDocument.Parse(Convert.ToString(output.Value) ?? "{}");
+        return JsonDocument.Parse(output.Value as string ?? "{}");
     }
 
     private static JsonElement TableRows(JsonElement root, int index)
