@@ -26,7 +26,7 @@ Partial Public Class OrderPopupWindow
         CustomerTextBlock.Text = ValueOrDash(order.Customer)
         AddressTextBlock.Text = ValueOrDash(order.Address)
         PhoneTextBlock.Text = ValueOrDash(order.Phone)
-        ItemsTimeTextBlock.Text = ValueOrDash(order.CreatedAt)
+        CreatedAtTextBlock.Text = ValueOrDash(order.CreatedAt)
         NoteTextBlock.Text = ValueOrDash(order.Note)
         TotalTextBlock.Text = ValueOrDash(order.Total)
         ' This runs before ItemsSource is set, so the item templates see the final flags.
