@@ -70,11 +70,11 @@ Public Shared Async Function GetBalanceAsync(user As ServiceUserLogin) As Task(O
             Dim success As JsonElement
             ' Anything other than a JSON true "success" counts as a failed login.
             If Not userResult.RootElement.TryGetProperty("success", success) OrElse success.ValueKind <> JsonValueKind.True Then Return Nothing
-            Dim layerUserId = ReadInteger(ReadObject(userResult.RootElement, "user"), "id", "ID")
-            If layerUserId <= 0 Then Return Nothing
+            Dim userId = ReadInteger(ReadObject(userResult.RootElement, "user"), "id", "ID")
+            If userId <= 0 Then Return Nothing
             ' Only the integer user id is formatted into the filters. Companies and point accounts
             ' are narrowed to the user's approved links, so the limits cannot cut them off.
-            Dim ownedLinks = String.Format("user_id = {0} AND role = 1 AND user_ok = 1 AND company_ok = 1", layerUserId)
+            Dim ownedLinks = String.Format("user_id = {0} AND role = 1 AND user_ok = 1 AND company_ok = 1", userId)
             Dim ownedGuids = "guid IN (SELECT company_id FROM `01_x`.user_connection WHERE " & ownedLinks & ")"
             Using data = Await CallAsync(connection, New With {.Username = user.Username.Trim(), .Password = user.Password, .Operation_Type = 2, .Tables_To_Read = New Object() {
                 New With {.Database_Name = "01_x", .Table_Name = "user_connection", .Filter = ownedLinks, .Order = "id DESC", .Limit = "100"},
