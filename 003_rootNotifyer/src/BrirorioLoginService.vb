@@ -134,10 +134,9 @@ Public NotInheritable Class BrirorioLoginService
         For Each name In names
             Dim value As JsonElement
             If element.ValueKind = JsonValueKind.Object AndAlso element.TryGetProperty(name, value) Then
-                Dim text = value.ToString()
                 Dim parsed = 0
-                If Integer.TryParse(text, parsed) Then
-                    Return Integer.Parse(value.ToString())
+                If Integer.TryParse(value.ToString(), parsed) Then
+                    Return parsed
                 End If
             End If
         Next
